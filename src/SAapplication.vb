@@ -20,7 +20,7 @@ Partial Public Class SAapplication
     Private SAApp As Lexus
     Private SAObjects As Collection
     Private SAEncy As SAEncyObject
-    Private oSAObject As clsSAObject
+    Private oSAObject As Global.SAWrapper.SAObject
     Private SADiagObjects As Collection
     Private Const LNG_ENCYTYPESQL As Long = 1
     Private Const LNG_ENCYTYPEORACLE As Long = 2
@@ -67,14 +67,14 @@ Partial Public Class SAapplication
     Private m_strStylesheetFolder As String
     Private m_strTemplateFolder As String
 
-    Private Const STR_DEFAULT_REPORT_FOLDER As String = "SAXT Publisher\Reports\"
-    Private Const STR_DEFAULT_STYLESHEET_FOLDER As String = "SAXT Publisher\"
-    Private Const STR_DEFAULT_TEMPLATE_FOLDER As String = "SAXT Publisher\Templates\"
+    Private Const STR_DEFAULT_REPORT_FOLDER As String = "SAXT Publisher/Reports/"
+    Private Const STR_DEFAULT_STYLESHEET_FOLDER As String = "SAXT Publisher/"
+    Private Const STR_DEFAULT_TEMPLATE_FOLDER As String = "SAXT Publisher/Templates/"
     Private Const STR_RENDER_SVG_NAME As String = "rendersvg v5.xsl"
     Private Const STR_DEFAULT_TEMPLATE_FILE As String = "Enterprise Architecture.xml"
     Private Const GID_CMDWSENABLE As Integer = 7781
     Private Const WSID_XT_ENCY_ROOT As Integer = 1
-    Private Const STR_TEMPIMAGE_FOLDER As String = "IP\TempImage"
+    Private Const STR_TEMPIMAGE_FOLDER As String = "IP/TempImage"
     Private Const STR_WILDCARD As String = "*"
     Private m_enumInvocation As InvocationCall
     Private m_bUpdater As Boolean
@@ -190,10 +190,10 @@ Partial Public Class SAapplication
         If m_enumInvocation = InvocationCall.CalledFromSaxt Then
             tempFile = ""
             'here before deleting check the files are exists in Temp folder then delete it'
-            If System.IO.Directory.Exists(AppDomain.CurrentDomain.BaseDirectory & STR_TEMPIMAGE_FOLDER) Then
-                For Each tempFile In System.IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory & STR_TEMPIMAGE_FOLDER)
+            If System.IO.Directory.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, STR_TEMPIMAGE_FOLDER)) Then
+                For Each tempFile In System.IO.Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, STR_TEMPIMAGE_FOLDER))
                     If System.IO.Path.GetFileName(tempFile).Contains(m_sSessionId) Then
-                        System.IO.File.Delete(AppDomain.CurrentDomain.BaseDirectory & "IP\TempImage\" & System.IO.Path.GetFileName(tempFile))
+                        System.IO.File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IP/TempImage/" & System.IO.Path.GetFileName(tempFile)))
                     End If
                 Next
             End If
@@ -234,9 +234,9 @@ Partial Public Class SAapplication
         If strTemp.Length <= 0 Then
             strTemp = System.IO.Path.GetTempPath()
         End If
-        ' Add trailing backslash if not present
-        If Not strTemp.EndsWith("\") Then
-            strTemp = strTemp + "\"
+        ' Add trailing separator if not present
+        If Not strTemp.EndsWith(Path.DirectorySeparatorChar) Then
+            strTemp = strTemp + Path.DirectorySeparatorChar
         End If
         strTemp = strTemp + newGuid.ToString("B")
         Try
@@ -244,7 +244,7 @@ Partial Public Class SAapplication
         Catch exc As System.Exception
             Throw New SAWrapperException(Exceptions.UnableToCreateTempFolder, exc)
         End Try
-        m_strTempOutputFolder = strTemp + "\"
+        m_strTempOutputFolder = strTemp + Path.DirectorySeparatorChar
         If (m_enumInvocation = InvocationCall.CalledFromSaxt) Then
             ' Set default Template
             IPTemplate = STR_DEFAULT_TEMPLATE_FILE
@@ -257,7 +257,7 @@ Partial Public Class SAapplication
         Dim strUserPath As String = String.Empty
         Dim strPSWDPath As String = String.Empty
         strConfPath = System.IO.Path.GetDirectoryName(Me.GetType.Assembly.Location)
-        strConfPath = strConfPath & "\" & STR_VISIO_CONFIG    'SAService.exe.config
+        strConfPath = strConfPath & Path.DirectorySeparatorChar & STR_VISIO_CONFIG    'SAService.exe.config
         DBUserName = String.Empty
         DBPassword = String.Empty
         If System.IO.File.Exists(strConfPath) = True Then
@@ -765,7 +765,7 @@ Partial Public Class SAapplication
 
     Public Function Visualize(ByVal colLocal As Collection, ByRef sDNames As String, ByRef sDOpacity As String, ByRef sTimeProp As String, ByRef sTmeEnbled As String) As Integer
         SAEncy.SetXTTmpPath(m_strTempOutputFolder)
-        SAEncy.Visualize(colLocal, sDNames, sDOpacity, sTimeProp, sTmeEnbled)
+        Return SAEncy.Visualize(colLocal, sDNames, sDOpacity, sTimeProp, sTmeEnbled)
     End Function
 
     Public Function GetSVGContent() As String
@@ -1872,7 +1872,7 @@ Partial Public Class SAapplication
         strResult = String.Empty
         strParentFolder = System.AppDomain.CurrentDomain.BaseDirectory
 
-        strXSLFileName = strParentFolder & STR_RENDER_SVG_NAME
+        strXSLFileName = Path.Combine(strParentFolder, STR_RENDER_SVG_NAME)
         strAssemblyFilePath = m_strTemplateFolder & m_strCurrentTemplateFile
         strDefines = "SWGDDID|" & strDDID
         strHTMLOutput = m_strTempOutputFolder & "temphtml" + strDDID
@@ -1956,7 +1956,7 @@ Partial Public Class SAapplication
 
                     If (m_enumInvocation = InvocationCall.CalledFromSaxt) Then
                         ' check the folder 'IP/TempImage' directory is exists or not '
-                        If System.IO.Directory.Exists(AppDomain.CurrentDomain.BaseDirectory & STR_TEMPIMAGE_FOLDER) Then
+                        If System.IO.Directory.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, STR_TEMPIMAGE_FOLDER)) Then
                             Dim imageList As XmlNodeList
                             imageList = writerSVG.SelectNodes(strXpath)
 
@@ -1966,7 +1966,7 @@ Partial Public Class SAapplication
                                     'Create session wise image for distinct user
                                     For Each strImgPath In System.IO.Directory.GetFiles(strTempFolderPath, "*.jpg")
                                         Try
-                                            System.IO.File.Copy(strImgPath, AppDomain.CurrentDomain.BaseDirectory & "IP\TempImage\" & m_sSessionId & "_" & System.IO.Path.GetFileName(strImgPath), True)
+                                            System.IO.File.Copy(strImgPath, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IP/TempImage/" & m_sSessionId & "_" & System.IO.Path.GetFileName(strImgPath)), True)
                                         Catch exp As System.Exception
                                         End Try
                                     Next
@@ -2996,7 +2996,7 @@ Partial Public Class SAapplication
         If m_SA2001ExePath = "" Then
             Dim ProgID As String = Me.GetRegistryValue("HKEY_CLASSES_ROOT\SA2001.Application\Clsid", "")
             Dim ClsiD As String = Me.GetRegistryValue("HKEY_CLASSES_ROOT\Clsid\" & ProgID & "\LocalServer32", "")
-            Dim i As Integer = InStrRev(ClsiD, "\")
+            Dim i As Integer = InStrRev(ClsiD, Path.DirectorySeparatorChar)
             m_SA2001ExePath = (Left(ClsiD, i))
         End If
         Return m_SA2001ExePath
@@ -3856,6 +3856,7 @@ Partial Public Class SAapplication
             objPartVisBackEnd.InterSave() = GetInterSave()
             objPartVisBackEnd.SaveFileName() = GetSaveFileName()
             iRet = objPartVisBackEnd.Visualize(sDNames, sDOpacity, sTimeProp, sTmeEnbled)
+            Return iRet
         End Function
 
         Public Function GetSVGContent() As String
