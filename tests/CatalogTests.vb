@@ -1,10 +1,6 @@
 ' J4 enterprise catalog, through the SQL Server stand-in.
 Public Class CatalogTests
 
-    Private Shared Function Code(ByVal ex As SAException.SAWrapperException) As SAapplication.Exceptions
-        Return CType(ex.Code, SAapplication.Exceptions)
-    End Function
-
     <Fact>
     Public Sub AuditIdAndEncyclopediasOfAUserThroughNestedGroups()
         Dim app As SAapplication = NewApp()

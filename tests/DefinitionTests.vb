@@ -1,14 +1,6 @@
 ' J7 definitions.
 Public Class DefinitionTests
 
-    Private Shared Function Refused(ByVal action As Action) As SAapplication.Exceptions
-        Return CType(Assert.Throws(Of SAException.SAWrapperException)(action).Code, SAapplication.Exceptions)
-    End Function
-
-    Private Shared Function Props(ByVal name As String, ByVal value As String) As String
-        Return "<SAObject><SAProperty SAPrpName=""" & name & """ SAPrpValue=""" & value & """/></SAObject>"
-    End Function
-
     <Fact>
     Public Sub DefinitionIsCreatedWithItsPropertiesFoundAndDeleted()
         Dim app As SAapplication = OpenApp()

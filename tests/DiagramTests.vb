@@ -1,14 +1,6 @@
 ' J8 diagrams and symbols.
 Public Class DiagramTests
 
-    Private Shared Function Refused(ByVal action As Action) As SAapplication.Exceptions
-        Return CType(Assert.Throws(Of SAException.SAWrapperException)(action).Code, SAapplication.Exceptions)
-    End Function
-
-    Private Shared Function Props(ByVal name As String, ByVal value As String) As String
-        Return "<SAObject><SAProperty SAPrpName=""" & name & """ SAPrpValue=""" & value & """/></SAObject>"
-    End Function
-
     Private Shared Function Load(ByVal xml As String) As System.Xml.XmlDocument
         Dim document As New System.Xml.XmlDocument()
         document.LoadXml(xml)

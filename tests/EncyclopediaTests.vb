@@ -1,10 +1,6 @@
 ' J5 encyclopedia database facts, J6 opening an encyclopedia.
 Public Class EncyclopediaTests
 
-    Private Shared Function Code(ByVal ex As SAException.SAWrapperException) As SAapplication.Exceptions
-        Return CType(ex.Code, SAapplication.Exceptions)
-    End Function
-
     ' Sets an SAPROPERTIES value of the plain encyclopedia, as its administrator would
     Private Shared Sub SetEncyProperty(ByVal name As String, ByVal value As String)
         Using connection As New System.Data.SqlClient.SqlConnection("User ID=" & DBUser & ";Password=" & DBPassword & ";Data Source=" & Server)

@@ -34,10 +34,6 @@ Public Class ReportTests
         Return result.ToArray()
     End Function
 
-    Private Shared Function Code(ByVal exc As SAException.SAWrapperException) As SAapplication.Exceptions
-        Return CType(exc.Code, SAapplication.Exceptions)
-    End Function
-
     <Fact>
     Public Sub DefaultReportOfADiagramListsItsSymbols()
         Dim app As SAapplication = OpenApp()

@@ -36,4 +36,19 @@ Public Module Session
     Public Function UniqueName(ByVal prefix As String) As String
         Return prefix & " " & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
+
+    ' The wrapper's code of a failure
+    Public Function Code(ByVal ex As SAException.SAWrapperException) As SAapplication.Exceptions
+        Return CType(ex.Code, SAapplication.Exceptions)
+    End Function
+
+    ' The wrapper's code of the failure that the action must raise
+    Public Function Refused(ByVal action As Action) As SAapplication.Exceptions
+        Return Code(Assert.Throws(Of SAException.SAWrapperException)(action))
+    End Function
+
+    ' Data XML holding one property value
+    Public Function Props(ByVal name As String, ByVal value As String) As String
+        Return "<SAObject><SAProperty SAPrpName=""" & name & """ SAPrpValue=""" & value & """/></SAObject>"
+    End Function
 End Module

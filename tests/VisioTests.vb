@@ -33,7 +33,7 @@ Public Class VisioTests
         Dim app As New SAapplication(InvocationCall.CalledFromVisio)
 
         Dim ex = Assert.Throws(Of SAException.SAWrapperException)(Function() app.GetEMAuditId(SqlEncyType, Server, "ALICE"))
-        Assert.Equal(SAapplication.Exceptions.ErrorOpeningCatalog, CType(ex.Code, SAapplication.Exceptions))
+        Assert.Equal(SAapplication.Exceptions.ErrorOpeningCatalog, Code(ex))
         Assert.IsType(Of System.Data.SqlClient.SqlException)(ex.InnerException)
     End Sub
 End Class
