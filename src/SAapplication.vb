@@ -620,7 +620,7 @@ Partial Public Class SAapplication
             AddQueryParameter(command, "pFileName", strInternalFileName)
 
             Dim image As Byte() = DirectCast(command.ExecuteScalar(), Byte())
-            If image.Length > 0 Then
+            If image IsNot Nothing AndAlso image.Length > 0 Then
                 File.WriteAllBytes(strExternalFileName, image)
                 bFileFound = True
             End If
@@ -2417,7 +2417,7 @@ Partial Public Class SAapplication
     Public Sub GetLockForDefinition(ByVal ddId As Long)
         Dim objSA As SAObject
         Try
-            objSA = GetObject(ddId, False, False, True)
+            objSA = GetObject(ddId, True, False, True)
 
             If objSA Is Nothing Then
                 Throw New SAWrapperException(Exceptions.Failedtogetdefinitionobject)
@@ -3255,6 +3255,7 @@ Partial Public Class SAapplication
         'Add a symbol to a diagram
         Private Sub AddSymbolToCollection(ByVal objSASym As Symbol)
             Dim objSym As Symbol
+            If objSASym Is Nothing Then Exit Sub
             For Each objSym In SASymbolColl
                 If objSym.Handle = objSASym.Handle Then
                     Exit Sub

@@ -32,6 +32,7 @@ Public Class DefinitionTests
         Assert.Equal(SAapplication.Exceptions.Failedtoopenobjectpossiblybecauseitislocked, Refused(Sub() app.GetDataLockForItem(ddid)))
         Assert.Equal(SAapplication.Exceptions.Failedtoopenobjectpossiblybecauseitislocked, Refused(Sub() other.GetDataLockForItem(ddid)))
         Assert.Equal(SAapplication.Exceptions.Failedtoopenobjectpossiblybecauseitislocked, Refused(Sub() app.Delete(CInt(ddid), 3)))
+        Assert.Equal(SAapplication.Exceptions.Failedtoopenobjectpossiblybecauseitislocked, Refused(Sub() other.Delete(CInt(ddid), 3)))
         Assert.Equal(SAapplication.Exceptions.Failedtofindobjectinlockedobjectcollection, Refused(Sub() other.UpdateDataForItem(ddid, Props("Owner", "Ops"))))
 
         Assert.True(app.UpdateDataForItem(ddid, Props("Owner", "Ops")))

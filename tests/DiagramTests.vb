@@ -74,6 +74,7 @@ Public Class DiagramTests
         Assert.Contains("<SAProperty SAPrpName=""Author"" SAPrpValue=""Alice"" />", app.GetDiagramDataAsXML(ddid))
         app.UpdateSymbolProperty(ddid, symbol, symbolName, 11, "Description", "Monthly")
         Assert.Contains("SAPrpValue=""Monthly""", app.GetSymbolDataAsXML(symbol, ddid))
+        Assert.Equal("", app.GetSymbolDataAsXML(-1, ddid))
         Assert.StartsWith("<MetaItem SAClass=""1"" TypeNumber=""1""", app.GetDiagramMetaItemAsXML(ddid))
         Assert.StartsWith("<MetaItem SAClass=""2"" TypeNumber=""11""", app.GetSymbolMetaDataAsXML(symbol, ddid))
 

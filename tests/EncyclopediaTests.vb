@@ -47,6 +47,7 @@ Public Class EncyclopediaTests
         Assert.True(libNetApp.isSalibnet())
         Assert.False(libNetApp.CheckSARunning())
         Assert.Equal("http://cognos-libnet:9400", libNetApp.CheckCognosServer(SqlEncyType, Server, LibNetEncy, False))
+        Assert.False(libNetApp.GetFile(Path.Combine(Path.GetTempPath(), UniqueName("none")), "NoSuchFile", SqlEncyType, Server, LibNetEncy, False))
 
         ' a reader of a plain encyclopedia asks neither the database nor the modelling program
         Dim readerApp As SAapplication = NewApp()
