@@ -592,8 +592,8 @@ Partial Public Class SAapplication
         Dim sConnection As String = ""
         SetupConnectionCommonNoProvider_ex(sConnection, lEncyType, sServer, bWinSecurity)
 
+        Dim connection As DbConnection = Nothing
         Try
-            Dim connection As DbConnection
             Dim sQuery As String
             If lEncyType = LNG_ENCYTYPEORACLE Then
                 connection = New System.Data.OracleClient.OracleConnection(sConnection)
@@ -628,6 +628,8 @@ Partial Public Class SAapplication
             connection.Close()
         Catch sqlex As System.Exception
             Throw New SAWrapperException(Exceptions.ErrorOpeningCatalog, sqlex)
+        Finally
+            If connection IsNot Nothing Then connection.Close()
         End Try
         Return bFileFound
     End Function
@@ -861,8 +863,8 @@ Partial Public Class SAapplication
 
         SetupConnectionCommonNoProvider_ex(sConnection, lEncyType, sServer, bWinSecurity)
 
+        Dim connection, connection2 As DbConnection
         Try
-            Dim connection, connection2 As DbConnection
             Dim command, command2 As DbCommand
             Dim sQuery, strValues As String
             Dim strTmp As String
@@ -1008,6 +1010,9 @@ Partial Public Class SAapplication
 
         Catch sqlex As System.Exception
             Throw New SAWrapperException(Exceptions.ErrorOpeningCatalog, sqlex)
+        Finally
+            If connection IsNot Nothing Then connection.Close()
+            If connection2 IsNot Nothing Then connection2.Close()
         End Try
 
         Return strXML
@@ -1328,6 +1333,7 @@ Partial Public Class SAapplication
             strFile = strFile & ":" & currXMlNode.InnerText
 
         End If
+        File.Delete(strExternalFileName)
 
         Return strFile
     End Function
@@ -4318,6 +4324,7 @@ Partial Public Class SAapplication
 
                 XMLReaderInstance.Read()
             End While
+            XMLReaderInstance.Close()
 
             AppendNeededAttributes(XMLDOMWriter, XMLDOMDiagram)
 
