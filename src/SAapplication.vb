@@ -848,7 +848,7 @@ Partial Public Class SAapplication
     End Function
 
     Public Function GetEMEncys(ByVal lEncyType As Long, ByVal sServer As String, ByVal sAuthUser As String, ByVal XTVersion As String) As String
-        Dim CatalogVersion As Boolean
+        Dim bCatalogVersionMatches As Boolean
 
 
         Dim colGroups As Collection
@@ -912,8 +912,8 @@ Partial Public Class SAapplication
 
             CatalogNameVersion = Convert.ToString(command.ExecuteScalar())
 
-            CatalogVersion = VerifyCatalogVersion(CatalogNameVersion, XTVersion)
-            If Not CatalogVersion Then
+            bCatalogVersionMatches = VerifyCatalogVersion(CatalogNameVersion, XTVersion)
+            If Not bCatalogVersionMatches Then
                 connection.Close()
                 connection2.Close()
                 Throw New SAWrapperException(Exceptions.ErrorOpeningCatalog, New System.Exception)
@@ -1261,7 +1261,7 @@ Partial Public Class SAapplication
     'Check Schema version as win security flag for open encyclopedia string method 
     'and schema version for run report with workspace shema of encyclopedia(or user-overriden wid) 
     Public Function CheckSchemaVersion(ByVal lEncyType As Long, ByVal sServer As String, ByVal sEncyclopedia As String, ByVal bWinSecurity As Boolean) As Boolean
-        Dim sSchema As Boolean = False
+        Dim bSchema As Boolean = False
         Dim command As DbCommand
         Dim sConnection As String = ""
 
@@ -1295,14 +1295,14 @@ Partial Public Class SAapplication
             sSchemaVer = Convert.ToString(command.ExecuteScalar())
 
             If Not sSchemaVer.Length <= 0 AndAlso Convert.ToInt32(sSchemaVer) >= SCHEMAVERSION Then
-                sSchema = True
+                bSchema = True
             End If
             connection.Close()
         Catch sqlex As System.Exception
             Throw New SAWrapperException(Exceptions.ErrorOpeningCatalog, sqlex)
         End Try
 
-        Return sSchema
+        Return bSchema
     End Function
     ' Check Cognos Server Name
     Public Function CheckCognosServer(ByVal lEncyType As Long, ByVal sServer As String, ByVal sEncyclopedia As String, ByVal bWinSecurity As Boolean) As String
@@ -1999,10 +1999,10 @@ Partial Public Class SAapplication
     End Function
     'Returns the Template XML in string format
     Public Function GetTemplateXML(ByVal strTemplateName As String) As String
-        Dim m_strTemplateUsed As String = GetTemplatePath(strTemplateName)
+        Dim strTemplatePath As String = GetTemplatePath(strTemplateName)
         Dim xmldom As System.Xml.XmlDocument
         xmldom = New System.Xml.XmlDocument
-        xmldom.Load(m_strTemplateUsed)
+        xmldom.Load(strTemplatePath)
         Return xmldom.OuterXml
     End Function
 
@@ -2083,7 +2083,7 @@ Partial Public Class SAapplication
         Dim CurrentNode As System.Xml.XmlNode
         Dim strReportResult As String
         Dim strClassNumQuery As String
-        Dim returnStr As Boolean
+        Dim bFound As Boolean
 
         strClassNumQuery = "TABULAR 1 { SELECT Name WHERE ""Identity"" = " & strDDID & " }"
 
@@ -2102,13 +2102,13 @@ Partial Public Class SAapplication
             Try
                 strType = GetXMlAttValue(CurrentNode, "Type")
                 strClass = GetXMlAttValue(CurrentNode, "Class") '//End Class Query
-                returnStr = True
+                bFound = True
             Catch exc As System.Exception
-                returnStr = False
+                bFound = False
             End Try
         End If
 
-        Return returnStr
+        Return bFound
     End Function
 
 
@@ -2881,25 +2881,25 @@ Partial Public Class SAapplication
     End Sub
 
     Public Function CheckDefinitionAlreadyExists(ByVal strDefinitionName As String, ByVal definitiontype As Integer) As Boolean
-        Dim ddid As Boolean = False
+        Dim bExists As Boolean = False
 
         Try
-            ddid = SAEncy.CheckDefinitionAlreadyExists(strDefinitionName, definitiontype)
+            bExists = SAEncy.CheckDefinitionAlreadyExists(strDefinitionName, definitiontype)
         Catch exc As System.Exception
             Throw New SAWrapperException(Exceptions.Failedtoopenobjectpossiblybecauseitislocked, exc)
         End Try
-        Return ddid
+        Return bExists
     End Function
 
     Public Function CheckDiagramAlreadyExists(ByVal strDiagramName As String, ByVal diagramtype As Integer) As Boolean
-        Dim ddid As Boolean = False
+        Dim bExists As Boolean = False
 
         Try
-            ddid = SAEncy.CheckDiagramAlreadyExists(strDiagramName, diagramtype)
+            bExists = SAEncy.CheckDiagramAlreadyExists(strDiagramName, diagramtype)
         Catch exc As System.Exception
             Throw New SAWrapperException(Exceptions.Failedtoopenobjectpossiblybecauseitislocked, exc)
         End Try
-        Return ddid
+        Return bExists
     End Function
 
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -3713,7 +3713,7 @@ Partial Public Class SAapplication
             Dim strVisioGeneralTemplateDefinition As String
             Dim objDefinition As Definition
             Dim strTempXML As String
-            Dim certctcDiagramXSLT As TemplateXMLCustomise
+            Dim ctcDefinitionXSLT As TemplateXMLCustomise
             Dim strDiagramXML As String
 
             GenerateXMLForDefinition = String.Empty
@@ -3722,11 +3722,11 @@ Partial Public Class SAapplication
                 strVisioGeneralTemplateDefinition = SAApp.Lexus_GetExePath() + STR_TEMPLATE_DEFN_VISIO
                 For Each objDefinition In DefinitionColl
 
-                    certctcDiagramXSLT = Nothing
+                    ctcDefinitionXSLT = Nothing
                     strTempXML = String.Empty
                     objDefinition.GetXML(strTempXML)
-                    certctcDiagramXSLT = New TemplateXMLCustomise(strVisioGeneralTemplateDefinition, strTempXML)
-                    strDiagramXML = certctcDiagramXSLT.CustomiseXML.OuterXml
+                    ctcDefinitionXSLT = New TemplateXMLCustomise(strVisioGeneralTemplateDefinition, strTempXML)
+                    strDiagramXML = ctcDefinitionXSLT.CustomiseXML.OuterXml
                     GenerateXMLForDefinition = GenerateXMLForDefinition + strDiagramXML
 
                     If Not objDefinition Is Nothing Then
@@ -3871,7 +3871,7 @@ Partial Public Class SAapplication
         End Function
 
         'Get the SymbolTypes XML . The SymbolTypes XML info is used for dynamic rendering HTML properties. 
-        Public Function GetSymbolTypesXML(ByVal diagramMinorType As Integer, ByVal symbolTypesOnCanvas As ArrayList, ByVal temporaryFolder As String, ByVal neededProperities As ArrayList) As XmlDocument
+        Public Function GetSymbolTypesXML(ByVal diagramMinorType As Integer, ByVal symbolTypesOnCanvas As ArrayList, ByVal temporaryFolder As String, ByVal neededProperties As ArrayList) As XmlDocument
             Dim displayedMetaItemsElement As XmlElement
             Dim nonDisplayedMetaItemsElement As XmlElement
             Dim symbolTypesXMLDocument As XmlDocument = New XmlDocument()
@@ -3880,8 +3880,8 @@ Partial Public Class SAapplication
             displayedMetaItemsElement = symbolTypesXMLDocument.DocumentElement.AppendChild(symbolTypesXMLDocument.CreateElement("DisplayedMetaItems"))
             nonDisplayedMetaItemsElement = symbolTypesXMLDocument.DocumentElement.AppendChild(symbolTypesXMLDocument.CreateElement("NonDisplayedMetaItems"))
             'manipulate the variable symbolTypesXMLDocument, adding all metaItems to it inefficiently 2 times
-            UpdateDisplayedMetaItemXML(displayedMetaItemsElement, diagramMinorType, temporaryFolder, symbolTypesOnCanvas, neededProperities)
-            UpdateNonDisplayedMetaItemXML(nonDisplayedMetaItemsElement, diagramMinorType, temporaryFolder, symbolTypesOnCanvas, neededProperities)
+            UpdateDisplayedMetaItemXML(displayedMetaItemsElement, diagramMinorType, temporaryFolder, symbolTypesOnCanvas, neededProperties)
+            UpdateNonDisplayedMetaItemXML(nonDisplayedMetaItemsElement, diagramMinorType, temporaryFolder, symbolTypesOnCanvas, neededProperties)
 
             Return (symbolTypesXMLDocument)
         End Function
