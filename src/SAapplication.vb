@@ -1449,7 +1449,7 @@ Partial Public Class SAapplication
             SAApp.Lexus_SetAuditId(sAuditId)
             If bWinSecurity Then
                 If (CType(bWorkspaceEnabled, Boolean)) Then
-                    SAApp.Lexus_OpenEncyclopediaUsingConnectionStringAndWorkspace(strConnection, 1)
+                    SAApp.Lexus_OpenEncyclopediaUsingConnectionStringAndWorkspace(strConnection, WSID_XT_ENCY_ROOT)
                 Else
                     SAApp.Lexus_OpenEncyclopedia(strFileName)
                     If IsEncyWorkspaceEnabled() = True Then
@@ -1459,7 +1459,7 @@ Partial Public Class SAapplication
                 End If
             Else
                 If (CType(bWorkspaceEnabled, Boolean)) Then
-                    SAApp.Lexus_OpenEncyclopediaUsingConnectionStringAndWorkspace(strConnection, 1)
+                    SAApp.Lexus_OpenEncyclopediaUsingConnectionStringAndWorkspace(strConnection, WSID_XT_ENCY_ROOT)
                 Else
                     SAApp.Lexus_OpenEncyclopediaString(strConnection)
                     If IsEncyWorkspaceEnabled() = True Then
@@ -2604,9 +2604,9 @@ Partial Public Class SAapplication
 
         Try
             If symId <= 0 Or symEdHand = 0 Then 'new symbol
-                retVal = SAApp.Lexus_ValidateXMLAttribBufferAndMaybeCreateObject(2, symType, strName, strXML, strXMLOutput, cbXMLMax, 0, symId)
+                retVal = SAApp.Lexus_ValidateXMLAttribBufferAndMaybeCreateObject(CLASS_SYMBOL, symType, strName, strXML, strXMLOutput, cbXMLMax, 0, symId)
             Else
-                retVal = SAApp.Lexus_ValidateXMLAttribBufferAndMaybeSaveObject(ddId, 2, symType, strName, symEdHand, strXML, strXMLOutput, cbXMLMax, 0)
+                retVal = SAApp.Lexus_ValidateXMLAttribBufferAndMaybeSaveObject(ddId, CLASS_SYMBOL, symType, strName, symEdHand, strXML, strXMLOutput, cbXMLMax, 0)
             End If
             objSADiag = Nothing
         Catch exc As System.Exception
