@@ -1390,7 +1390,7 @@ Partial Public Class SAapplication
         Dim strFileName As String = String.Empty
         Dim strConnection As String
         Dim sw As System.IO.StreamWriter
-        Dim bWorkspaceEnabled As Object = False
+        Dim bWorkspaceEnabled As Boolean = False
 
         strConnection = String.Empty
         strFileName = String.Empty
@@ -1420,7 +1420,7 @@ Partial Public Class SAapplication
 
         SetupConnectionCommon(strConnection, lEncyType, sServer, bWinSecurity)
         strConnection += ";" + STR_ENCYTAG + sEncyclopedia
-        If Not CType(bWorkspaceEnabled, Boolean) Then
+        If Not bWorkspaceEnabled Then
             ' Write UDL file if not windows security
             If bWinSecurity Then
                 strConnection = "[OleDb]" & vbCrLf & _
@@ -1448,7 +1448,7 @@ Partial Public Class SAapplication
             SAApp.Lexus_SetAuthUser(sAuthUser)
             SAApp.Lexus_SetAuditId(sAuditId)
             If bWinSecurity Then
-                If (CType(bWorkspaceEnabled, Boolean)) Then
+                If bWorkspaceEnabled Then
                     SAApp.Lexus_OpenEncyclopediaUsingConnectionStringAndWorkspace(strConnection, WSID_XT_ENCY_ROOT)
                 Else
                     SAApp.Lexus_OpenEncyclopedia(strFileName)
@@ -1458,7 +1458,7 @@ Partial Public Class SAapplication
 
                 End If
             Else
-                If (CType(bWorkspaceEnabled, Boolean)) Then
+                If bWorkspaceEnabled Then
                     SAApp.Lexus_OpenEncyclopediaUsingConnectionStringAndWorkspace(strConnection, WSID_XT_ENCY_ROOT)
                 Else
                     SAApp.Lexus_OpenEncyclopediaString(strConnection)
@@ -1796,7 +1796,6 @@ Partial Public Class SAapplication
         End If
 
         strReportFile += ".rpt"
-        strStyleSheet = strStyleSheet
         Try
             strHTMLContent = RunReport(libprops, strReportFile, strReportName, strDDID, strStyleSheet)
 
@@ -2993,9 +2992,7 @@ Partial Public Class SAapplication
     End Function
 
     Public Function GetInternalData(ByVal DataItem As Long, ByRef workspaceEnable As Object) As Long
-        Dim tempData As Integer
-        tempData = SAApp.Lexus_GetInternalData(CType(DataItem, Integer), workspaceEnable)
-        Return tempData
+        Return SAApp.Lexus_GetInternalData(DataItem, workspaceEnable)
     End Function
 
     Private Function GetSA2001ExePath() As String
@@ -3403,8 +3400,7 @@ Partial Public Class SAapplication
         End Function
 
         Public Function SetXML(ByVal strClientDiagramXML As String) As String
-            Dim tempStr As String = String.Empty
-            tempStr = objSAEntity.SetXML(strClientDiagramXML, strCustDiagramXML)
+            objSAEntity.SetXML(strClientDiagramXML, strCustDiagramXML)
             strCustDiagramXML = strClientDiagramXML
             Return strClientDiagramXML
         End Function
@@ -3673,14 +3669,10 @@ Partial Public Class SAapplication
 
         'check Out a definition with the given DDID. 
         Public Function CheckOut(ByVal ddid As Integer, ByVal strCheckOutMachName As String, ByRef strErrorMessage As String) As Boolean
-            Dim strError As String = String.Empty
             Dim objSAImf As SA2001.ISAImf = Nothing
-            Dim openAs As Integer = 0
             CheckOut = False
-            Dim iErr As String = String.Empty
 
             objSAImf = SAApp.Lexus_Interface("isaimf")
-            Dim axStatus As Boolean
 
             If Not objSAImf Is Nothing Then
                 If SA2001.IMFERRORCODE.IMFERR_NOERROR <> objSAImf.SAFreezeOrCheckOut(ddid, 0) Then
@@ -3688,9 +3680,7 @@ Partial Public Class SAapplication
                 Else
                     CheckOut = True
                 End If
-                Return CheckOut
             End If
-            Return axStatus
         End Function
 
         'CheckIn a definition with the given ddid 
@@ -4077,24 +4067,24 @@ Partial Public Class SAapplication
 
         ' Pass the Workspace ID in order to retrieve a subtree of symbols and diagrams for an Enterprise Thread.  This allows multiple usage of the encyclopedia with Background diagrams under the same enterprise architecture.
         Public Function SetWorkspaceID(ByVal workspaceId As Integer) As Integer
-            Return DirectCast(SAApp.Lexus_Encyclopedia, Encyclopedia).SetWorkspaceID(workspaceId)
+            Return SAApp.Lexus_Encyclopedia.SetWorkspaceID(workspaceId)
         End Function
 
         'Get the set workspaceid and return it.  The default is 1 (Enterprise Architects Workspace).
         Public Function GetWorkspaceID() As Integer
-            Return DirectCast(SAApp.Lexus_Encyclopedia, Encyclopedia).GetWorkspaceID()
+            Return SAApp.Lexus_Encyclopedia.GetWorkspaceID()
         End Function
 
         Public Function GetWorkspaceTree() As String
-            Return DirectCast(SAApp.Lexus_Encyclopedia, Encyclopedia).GetWorkspaceTree()
+            Return SAApp.Lexus_Encyclopedia.GetWorkspaceTree()
         End Function
 
         Public Function GetWorkspaceName() As String
-            Return DirectCast(SAApp.Lexus_Encyclopedia, Encyclopedia).GetWorkspaceName()
+            Return SAApp.Lexus_Encyclopedia.GetWorkspaceName()
         End Function
 
         Public Function IsEncyWorkspaceEnabled() As Boolean
-            Return DirectCast(SAApp.Lexus_Encyclopedia, Encyclopedia).IsEncyWorkspaceEnabled()
+            Return SAApp.Lexus_Encyclopedia.IsEncyWorkspaceEnabled()
         End Function
     End Class
 
