@@ -1,4 +1,4 @@
-' J4 enterprise catalog, through the SQL Server stand-in.
+' Enterprise catalog, through the SQL Server stand-in.
 Public Class CatalogTests
 
     <Fact>

@@ -1,4 +1,4 @@
-' J7 definitions.
+' Definitions.
 Public Class DefinitionTests
 
     <Fact>

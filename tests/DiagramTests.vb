@@ -1,4 +1,4 @@
-' J8 diagrams and symbols.
+' Diagrams and symbols.
 Public Class DiagramTests
 
     Private Shared Function Load(ByVal xml As String) As System.Xml.XmlDocument

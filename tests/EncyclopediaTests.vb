@@ -1,4 +1,4 @@
-' J5 encyclopedia database facts, J6 opening an encyclopedia.
+' Encyclopedia database facts, opening an encyclopedia.
 Public Class EncyclopediaTests
 
     ' Sets an SAPROPERTIES value of the plain encyclopedia, as its administrator would

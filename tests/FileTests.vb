@@ -1,4 +1,4 @@
-' J10 files and diagram files.
+' Files and diagram files.
 Public Class FileTests
 
     <Fact>

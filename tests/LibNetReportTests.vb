@@ -1,4 +1,4 @@
-' J12 the report calls in LibNet mode, reading what the modelling program wrote.
+' The report calls in LibNet mode, reading what the modelling program wrote.
 Public Class LibNetReportTests
 
     ' A LibNet session (no licence call, so the modelling program is not started) and its properties

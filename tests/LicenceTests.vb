@@ -1,4 +1,4 @@
-' J3 licences: the licence server (SAKeca) before the modelling program runs, the modelling program's after.
+' Licences: the licence server (SAKeca) before the modelling program runs, the modelling program's after.
 Public Class LicenceTests
 
     <Fact>

@@ -1,4 +1,4 @@
-' J11 reports through the modelling program.
+' Reports through the modelling program.
 Public Class ReportTests
 
     Private Const Missing As String = "2147483647"

@@ -1,4 +1,4 @@
-' J1 session set-up, J2 templates, J15 small utilities.
+' Session set-up, templates, small utilities.
 Public Class SessionTests
 
     Private Shared ReadOnly TemplateFolder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SAXT Publisher", "Templates")

@@ -1,4 +1,4 @@
-' J9 validation.
+' Validation.
 Public Class ValidationTests
 
     <Fact>

@@ -1,4 +1,4 @@
-' J14 the Visio caller: the modelling program at once, the database login from SAService.exe.config.
+' The Visio caller: the modelling program at once, the database login from SAService.exe.config.
 Public Class VisioTests
 
     ' What the Visio service's installer writes beside the library

@@ -1,4 +1,4 @@
-' J13 visualisation through the back end.
+' Visualisation through the back end.
 Public Class VisualisationTests
 
     Private Shared Function Objects(ByVal app As SAapplication, ParamArray names As String()) As Collection
